@@ -215,6 +215,7 @@ Public Class ObreRix
                                 Log("Couldn't find RallaTix Options registry key will update to latest stable version")
                             End If
 
+                            DownloadUrl = Replace(DownloadUrl, "https://rallatix.com", rallatixRegistryKey.GetValue("ReleaseServer", "https://rallatix.com").ToString)
                             Log($"Download URL: {DownloadUrl}")
                         End Using
                     Else
@@ -266,7 +267,7 @@ Public Class ObreRix
         ' <summary>
         ' Return a temporary folder where we will download and unpack the latest release
         ' </summary>
-        Dim temporaryPath As String = Path.Combine(Environment.GetEnvironmentVariable("Temp", EnvironmentVariableTarget.Machine), Path.GetRandomFileName().Substring(0, 8))
+        Dim temporaryPath As String = Path.Combine(If(Environment.GetEnvironmentVariable("Temp", EnvironmentVariableTarget.Machine), Path.GetTempPath()), Path.GetRandomFileName().Substring(0, 8))
         Dim temporaryFolder As DirectoryInfo = New DirectoryInfo(temporaryPath)
         temporaryFolder.Create()
         Return temporaryFolder
