@@ -35,7 +35,7 @@ Public Class ObreRix
         Control.CheckForIllegalCrossThreadCalls = False
 
         Try
-            If (Command().ToUpper().Contains("/SILENT")) Then Me.Opacity = 0
+            If (Command().ToUpper().Contains("/SILENT")) Then Me.Invoke(Sub() Me.Opacity = 0)
             If (Command().ToUpper().Contains("/SILENT") Or Command().ToUpper().Contains("/AUTO")) Then RunSilent = True
         Catch ex As Exception
         End Try
@@ -81,15 +81,19 @@ Public Class ObreRix
     ' </summary>
     Private Sub DownloadLatestRelease(ByVal url As String, ByVal destinationFile As String)
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim downloadClient As WebClient = New WebClient
-        downloadClient.Headers.Add("user-agent", $"RallaTix Self Updater {My.Application.Info.Version.ToString}")
+        Using downloadClient As WebClient = New WebClient
+            downloadClient.Headers.Add("user-agent", $"RallaTix Self Updater {My.Application.Info.Version.ToString}")
+            Dim downloadResult As AsyncCompletedEventArgs = Nothing
+            AddHandler downloadClient.DownloadFileCompleted, Sub(sender, e) downloadResult = e
 
-        Log($"Starting download of {url} to {destinationFile}")
-        downloadClient.DownloadFileAsync(New Uri(url), destinationFile)
+            Log($"Starting download of {url} to {destinationFile}")
+            downloadClient.DownloadFileAsync(New Uri(url), destinationFile)
 
-        While downloadClient.IsBusy
-            Thread.Sleep(250)
-        End While
+            While downloadResult Is Nothing
+                Thread.Sleep(250)
+            End While
+            If downloadResult.Error IsNot Nothing Then Throw downloadResult.Error
+        End Using
 
         Log("Download complete")
     End Sub
