@@ -31,7 +31,7 @@ Public Class ObreRix
         SelfUpdateBGWorker.RunWorkerAsync()
     End Sub
 
-    Private Sub BackgroundWorker1_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles SelfUpdateBGWorker.DoWork
+    Private Sub SelfUpdateBGWorker_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles SelfUpdateBGWorker.DoWork
         Control.CheckForIllegalCrossThreadCalls = False
 
         Try
