@@ -83,16 +83,9 @@ Public Class ObreRix
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         Using downloadClient As WebClient = New WebClient
             downloadClient.Headers.Add("user-agent", $"RallaTix Self Updater {My.Application.Info.Version.ToString}")
-            Dim downloadResult As AsyncCompletedEventArgs = Nothing
-            AddHandler downloadClient.DownloadFileCompleted, Sub(sender, e) downloadResult = e
 
             Log($"Starting download of {url} to {destinationFile}")
-            downloadClient.DownloadFileAsync(New Uri(url), destinationFile)
-
-            While downloadResult Is Nothing
-                Thread.Sleep(250)
-            End While
-            If downloadResult.Error IsNot Nothing Then Throw downloadResult.Error
+            downloadClient.DownloadFile(New Uri(url), destinationFile)
         End Using
 
         Log("Download complete")
